@@ -3,7 +3,12 @@ Module DataDirectory
     Public gszDirName As New List(Of String)
     Private mszPath As New List(Of String)
 
+    ' Adds a directory, or sets the path of the one of that name
     Sub AddDir(ByVal szName As String, ByVal szPath As String)
+        If gszDirName.Contains(szName) Then
+            Path(gszDirName.IndexOf(szName)) = szPath
+            Exit Sub
+        End If
         gszDirName.Add(szName)
         mszPath.Add(szPath)
     End Sub
