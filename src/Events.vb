@@ -669,7 +669,7 @@ SHOW_ERR:
         Dim lChannel As Integer, lValue As Integer, detector As String = Nothing
         Call OSC.SeparateCommand(szCmd, detector)
         If detector = "MIDI" Then
-            If varArgs.Length <> 3 Then MsgBox("MIDI In: 3 parameters expected.")
+            If varArgs.Length <> 3 Then MsgBox("MIDI In: 3 parameters expected.") : Exit Sub
             lChannel = varArgs(1)
             lValue = varArgs(2)
         End If

@@ -27,6 +27,7 @@ Public Class frmExp
         pnlNext.Controls.AddRange({lblMessage, btnContinue})
         Controls.AddRange({pnlNext, pnlButtons, pnlLights, lblRequest, lblProgress, pbProgress})
         Text = "Experiment"
+        KeyPreview = True
     End Sub
 
     ' Builds lAFC response buttons and lIFC interval lights
@@ -134,23 +135,20 @@ Public Class frmExp
         mlResponse = -1
     End Sub
 
-    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim i As Integer = Array.IndexOf(mlKeys, CInt(keyData))
-        If keyData = Keys.Escape Then
+    Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
+        Dim i As Integer = Array.IndexOf(mlKeys, CInt(e.KeyCode))
+        If e.KeyCode = Keys.Escape Then
             mlResponse = 258
         ElseIf Not mblnEnabled Then
-            Return MyBase.ProcessCmdKey(msg, keyData)
         ElseIf i >= 0 Then
             mlResponse = btnResponse(i).Tag
-        ElseIf keyData = mlContinueKey Then
+        ElseIf e.KeyCode = mlContinueKey Then
             mlResponse = 256
-        ElseIf keyData = mlBreakKey Then
+        ElseIf e.KeyCode = mlBreakKey Then
             mlResponse = 257
-        Else
-            Return MyBase.ProcessCmdKey(msg, keyData)
         End If
-        Return True
-    End Function
+        MyBase.OnKeyDown(e)
+    End Sub
 
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
         If e.CloseReason = CloseReason.UserClosing Then

@@ -66,7 +66,7 @@ Public Class frmMain
 
     Private Sub StimulateSelected()
         Dim lTO As Integer, szLeft As String = "", szRight As String = ""
-        RunCommand(Function() ExpSuite.Events.OnStimulateSelected(ItemList.ItemIndex, lTO, szLeft, szRight))
+        RunCommand(Function() ExpSuite.Events.OnStimulateSelected((ItemList.ItemIndex), lTO, szLeft, szRight))
     End Sub
 
     Private Sub StartExperiment()
@@ -76,7 +76,7 @@ Public Class frmMain
         End With
         RunCommand(Function()
                        ExpSuite.Events.OnExpShow(glExpType, rectPos)
-                       Dim szErr As String = ExpSuite.Events.OnStartExperiment(ItemList.ItemIndex)
+                       Dim szErr As String = ExpSuite.Events.OnStartExperiment((ItemList.ItemIndex))
                        frmExp.Hide()
                        Return szErr
                    End Function)

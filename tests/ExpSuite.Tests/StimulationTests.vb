@@ -58,7 +58,7 @@ Public Class StimulationTests
 
     <Fact>
     Sub ExperimentRecordsResponsesAndResults()
-        Dim rectPos As RECT
+        Dim mnuExperiment As ToolStripMenuItem = ExpSuite.My.MyProject.Forms.frmMain.MainMenuStrip.Items(1)
         Dim tmrSubject As New Timer With {.Interval = 50}
         Dim frmExp As frmExp = ExpSuite.My.MyProject.Forms.frmExp
         CreateItems("tone.wav", "0", "0", "1;2")
@@ -68,9 +68,9 @@ Public Class StimulationTests
                                     End Sub
         tmrSubject.Start()
         ItemList.ItemIndex = 0
-        Events.OnExpShow(0, rectPos)
-        Assert.Equal("", Events.OnStartExperiment(0))
+        mnuExperiment.DropDownItems(5).PerformClick()
         tmrSubject.Stop()
+        Assert.Equal(1, ItemList.ItemIndex)
         Assert.Equal({"1", "1"}, {ItemList.Item(0, "RESPONSE"), ItemList.Item(1, "RESPONSE")})
         Assert.Equal(clsItemList.Status.FinishedOK, ItemList.ItemStatus(1))
 
