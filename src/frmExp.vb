@@ -135,17 +135,19 @@ Public Class frmExp
         mlResponse = -1
     End Sub
 
+    ' Keys come through KeyPreview, as the experiment waits in DoEvents loops
     Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
         Dim i As Integer = Array.IndexOf(mlKeys, CInt(e.KeyCode))
         If e.KeyCode = Keys.Escape Then
             mlResponse = 258
-        ElseIf Not mblnEnabled Then
-        ElseIf i >= 0 Then
-            mlResponse = btnResponse(i).Tag
-        ElseIf e.KeyCode = mlContinueKey Then
-            mlResponse = 256
-        ElseIf e.KeyCode = mlBreakKey Then
-            mlResponse = 257
+        ElseIf mblnEnabled Then
+            If i >= 0 Then
+                mlResponse = btnResponse(i).Tag
+            ElseIf e.KeyCode = mlContinueKey Then
+                mlResponse = 256
+            ElseIf e.KeyCode = mlBreakKey Then
+                mlResponse = 257
+            End If
         End If
         MyBase.OnKeyDown(e)
     End Sub

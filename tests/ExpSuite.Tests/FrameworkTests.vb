@@ -10,7 +10,6 @@ Public Class FrameworkTests
             szCols.Add(col.HeaderText)
         Next
         Assert.Equal("Status Index Sound Amp Azimuth Elevation Channel HRTF Set dTOA Order Response File 0 File 1 File 2 TOA Actual Amp Description", Join(szCols.ToArray()))
-        FWintern.Start("")
         Assert.Equal({"80", "0.5"}, {gconstExp(0).varValue, gconstExp(1).varValue})
         Assert.Equal("0;30;330;45;315;90;270;55;125", Join(gvarExp(1).varValue, ";"))
         Assert.Equal("0;1;2", Join(gvarExp(6).varValue, ";"))
