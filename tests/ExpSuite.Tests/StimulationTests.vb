@@ -45,8 +45,10 @@ Public Class StimulationTests
     End Sub
 
     <Fact>
-    Sub WaitForReadyTimesOutWithoutDevice()
+    Sub ConnectionAndTimeoutWithoutDevice()
+        Assert.True(gblnOutputStable And gblnConnectLeft And gblnConnectRight)
         Output.Disconnect()
+        Assert.False(gblnOutputStable Or gblnConnectLeft Or gblnConnectRight)
         glOutputPort = 9124
         Assert.Equal("", Output.Connect())
         Assert.Equal("", Output.LoadStimulationFile("a", "b", 0, 0))
@@ -57,7 +59,7 @@ Public Class StimulationTests
     End Sub
 
     <Fact>
-    Sub ExperimentRecordsResponsesAndResults()
+    Sub ExperimentRecordsResponses()
         Dim mnuExperiment As ToolStripMenuItem = ExpSuite.My.MyProject.Forms.frmMain.MainMenuStrip.Items(1)
         Dim tmrSubject As New Timer With {.Interval = 50}
         Dim frmExp As frmExp = ExpSuite.My.MyProject.Forms.frmExp
@@ -73,15 +75,27 @@ Public Class StimulationTests
         Assert.Equal(1, ItemList.ItemIndex)
         Assert.Equal({"1", "1"}, {ItemList.Item(0, "RESPONSE"), ItemList.Item(1, "RESPONSE")})
         Assert.Equal(clsItemList.Status.FinishedOK, ItemList.ItemStatus(1))
+    End Sub
 
-        Result.ShowResultsTable()
+    <Fact>
+    Sub ResultsMergeAnsweredItems()
+        CreateItems("tone.wav", "0;30", "0;0", "0;1")
+        For i As Integer = 0 To 3
+            ItemList.Item(i, "TOA") = "2"
+            ItemList.Item(i, "RESPONSE") = "0"
+            ItemList.ItemStatus(i) = clsItemList.Status.FinishedOK
+        Next
+        ItemList.Item(3, "RESPONSE") = "1"
+        Result.Execute(0)
         Dim frmResult As frmResult = Application.OpenForms(Application.OpenForms.Count - 1)
-        Assert.Equal({"1", "2", "50"}, {frmResult.ResultList.ItemCount & "", frmResult.ResultList.Item(0, 7), frmResult.ResultList.Item(0, 8)})
+        With frmResult.ResultList
+            Assert.Equal({"2", "0", "2", "50", "30", "2", "100"}, {.ItemCount & "", .Item(0, 3), .Item(0, 7), .Item(0, 8), .Item(1, 3), .Item(1, 7), .Item(1, 8)})
+        End With
         frmResult.Close()
 
         Dim swOut As New IO.StringWriter
         Console.SetOut(swOut)
         Result.Execute(1)
-        Assert.Matches("^HRTF_TOA_PlotResults\(\[2\],\[50\],\{'0'\},'HRTF-TOA Results -- .*\(0/0\)'\)\s*$", swOut.ToString())
+        Assert.Matches("^HRTF_TOA_PlotResults\(\[2\],\[50\],\{'0'\},'HRTF-TOA Results -- .*\(0/0\)'\)\s+HRTF_TOA_PlotResults\(\[2\],\[100\],.*\(30/0\)'\)\s*$", swOut.ToString())
     End Sub
 End Class
