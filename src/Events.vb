@@ -207,6 +207,7 @@ Module Events
 
         If GetUbound(INISettings.gvarExp(1).varValue) = -1 Then szError = szError & vbCrLf & "No azimuth defined! (Settings -> Variables -> Azimuth)"
         If GetUbound(INISettings.gvarExp(2).varValue) = -1 Then szError = szError & vbCrLf & "No elevation defined! (Settings -> Variables -> Elevation)"
+        If GetUbound(INISettings.gvarExp(2).varValue) > -1 And GetUbound(INISettings.gvarExp(2).varValue) < GetUbound(INISettings.gvarExp(1).varValue) Then szError = szError & vbCrLf & "Fewer elevations than azimuths defined! (Settings -> Variables -> Elevation)"
         If GetUbound(INISettings.gvarExp(3).varValue) = -1 Then szError = szError & vbCrLf & "No channel defined! (Settings -> Variables -> Channel)"
 
         If GetUbound(INISettings.gvarExp(4).varValue) = -1 Then szError = szError & vbCrLf & "No HRTF set defined! (Settings -> Variables -> HRTF Set)"
@@ -382,6 +383,7 @@ PROC_ERR:
                 End If
 
                 szErr = Output.StartStimulation()
+                If Len(szErr) Then GoTo SHOW_ERR
                 szErr = Output.WaitForReady(lTO, 0)
 
                 If Len(szErr) Then GoTo SHOW_ERR
@@ -548,6 +550,7 @@ SHOW_ERR:
 
 
                     szErr = Output.StartStimulation()
+                    If Len(szErr) Then GoTo SHOW_ERR
                     szErr = Output.WaitForReady(lTO, 0)
 
                     If Len(szErr) Then GoTo SHOW_ERR

@@ -81,6 +81,8 @@ Friend Module Result
             Dim szEnd As String = Right(szFileN, szFileN.Length - l)
             szFileN = szFile & szEnd
         End If
+        ' A quote in the path is doubled, as MATLAB strings need.
+        szFileN = Replace(szFileN, "'", "''")
 
         lIndex = 0
         Do While lIndex < ItemArr.Length
@@ -190,6 +192,7 @@ Friend Module Result
             For i = 0 To ItemIndexes.Length - 1
                 ' Only items that have a response and a FinishedOK status are counted.
                 If Len(.Item(ItemIndexes(i), "RESPONSE")) > 0 And .ItemStatus(ItemIndexes(i)) = clsItemList.Status.FinishedOK Then
+                    NextItem = New Item ' an empty TOA or dTOA gives 0
                     NextItem.szSound = .Item(ItemIndexes(i), "SOUND")
                     NextItem.lCh = Val(.Item(ItemIndexes(i), "CHANNEL"))
                     NextItem.lAzi = .Item(ItemIndexes(i), "AZIMUTH")

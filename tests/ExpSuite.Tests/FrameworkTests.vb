@@ -63,6 +63,19 @@ Public Class FrameworkTests
                          {.Item(0, "INDEX"), .Item(0, "SOUND"), .Item(0, "AZIMUTH"), .Item(0, "ELEVATION"), .Item(0, "CHANNEL"), .Item(0, "HRTF SET"), .Item(0, "dTOA"), .Item(0, "ORDER"), .Item(0, "AMP")})
             Assert.Equal({"1", "30", "1"}, {.Item(1, "Order"), .Item(3, "Azimuth"), .Item(27, "channel")})
         End With
+
+        ' Elevation is paired with azimuth by position: a shorter list is refused in a message box
+        Dim szCaption As String = ""
+        Dim tmrDismiss As New Timer With {.Interval = 50}
+        AddHandler tmrDismiss.Tick, Sub()
+                                        Dim frm As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+                                        If frm.Modal Then szCaption = frm.Text : frm.Close()
+                                    End Sub
+        tmrDismiss.Start()
+        gvarExp(2).varValue = {"0"}
+        Assert.Equal(1, Events.OnCreateItemList())
+        tmrDismiss.Stop()
+        Assert.Equal("Create Item List", szCaption)
     End Sub
 
     <Fact>

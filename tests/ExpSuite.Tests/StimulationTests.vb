@@ -97,5 +97,12 @@ Public Class StimulationTests
         Console.SetOut(swOut)
         Result.Execute(1)
         Assert.Matches("^HRTF_TOA_PlotResults\(\[2\],\[50\],\{'0'\},'HRTF-TOA Results -- .*\(0/0\)'\)\s+HRTF_TOA_PlotResults\(\[2\],\[100\],.*\(30/0\)'\)\s*$", swOut.ToString())
+
+        ' An item without TOA is a group of its own, not one with the previous item's TOA
+        ItemList.Item(3, "TOA") = ""
+        Result.Execute(0)
+        frmResult = Application.OpenForms(Application.OpenForms.Count - 1)
+        Assert.Equal(3, frmResult.ResultList.ItemCount)
+        frmResult.Close()
     End Sub
 End Class
