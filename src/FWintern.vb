@@ -10,7 +10,6 @@ Module FWintern
     End Structure
 
     Private mobjMatlab As Object
-    Private mvarSignal(1) As Object
 
     Sub Main()
         Dim szArgs() As String = Environment.GetCommandLineArgs()
@@ -27,7 +26,7 @@ Module FWintern
             gconstExp(i).varValue = gconstExp(i).varDefault
         Next
         For i = 0 To GetUbound(gvarExp)
-            gvarExp(i).varValue = Split(gvarExp(i).szDefault, ";")
+            gvarExp(i).varValue = SplitList(gvarExp(i).szDefault)
         Next
         If Len(szSettingFile) Then
             Dim szErr As String = LoadSettings(szSettingFile)
@@ -55,8 +54,8 @@ Module FWintern
         Return IO.File.Exists(STIM.WorkDir & "\" & szName & ".wav")
     End Function
 
+    ' Signal defaults of an output channel; the output device takes none, so they are not kept
     Sub SignalDefault(ByVal lChannel As Integer, ByVal ParamArray varPar() As Object)
-        mvarSignal(lChannel) = varPar
     End Sub
 
     ' Executes a MATLAB command; returns "" or MATLAB's error text
