@@ -289,7 +289,7 @@ PROC_ERR:
     Function OnStimulateSelected(ByRef lRow As Integer, ByRef lTO As Integer, ByRef szLeft As String, ByRef szRight As String) As String
         Dim HP1 As Long
         Dim szErr As String
-        Dim sStimL(2), sStimR(2), sSndL(2), sSndR(2) As String ' Three sounds, three stimulus files
+        Dim szLeftRef(2), szLeftTarget(2), szRightRef(2), szRightTarget(2) As String ' Reference and target files of the three intervals
         Dim lOrder As Integer
         Dim dAmp As Double
         Dim i As Integer
@@ -304,7 +304,7 @@ PROC_ERR:
             ' --------------------------------------------------------------------
             ' If something goes wrong here you do not need to clean up any sockets or files
             ' since this procedure was not yet called... Simply exit the procedure with the error:
-            szErr = CreateStimFiles(lRow, sStimL, sSndL, sStimR, sSndR)
+            szErr = CreateStimFiles(lRow, szLeftRef, szRightRef, szLeftTarget, szRightTarget)
             If szErr <> "" Then
                 szErr = "Stimulation files could not be created!" & vbCrLf & vbCrLf & szErr
                 GoTo SHOW_ERR
@@ -361,20 +361,20 @@ PROC_ERR:
                     ' Any CHANNEL other than "0" or "1" loads no file for the target interval. In
                     ' that case szErr keeps its earlier value.
                     If .Item(lRow, "CHANNEL") = "0" Then 'target stimulus left
-                        szErr = Output.LoadStimulationFile(sStimR(i), sSndL(i), 0, 0)
-                        frmMain.SetStatus("Stimulating item " & lRow + 1 & " (" & i + 1 & "/3) [T R]: " & sStimR(i) & "/" & sSndL(i) & " - Please wait...")
+                        szErr = Output.LoadStimulationFile(szLeftTarget(i), szRightRef(i), 0, 0)
+                        frmMain.SetStatus("Stimulating item " & lRow + 1 & " (" & i + 1 & "/3) [T R]: " & szLeftTarget(i) & "/" & szRightRef(i) & " - Please wait...")
                     ElseIf .Item(lRow, "CHANNEL") = "1" Then 'target stimulus right
-                        szErr = Output.LoadStimulationFile(sStimL(i), sSndR(i), 0, 0)
-                        frmMain.SetStatus("Stimulating item " & lRow + 1 & " (" & i + 1 & "/3) [R T]: " & sStimL(i) & "/" & sSndR(i) & " - Please wait...")
+                        szErr = Output.LoadStimulationFile(szLeftRef(i), szRightTarget(i), 0, 0)
+                        frmMain.SetStatus("Stimulating item " & lRow + 1 & " (" & i + 1 & "/3) [R T]: " & szLeftRef(i) & "/" & szRightTarget(i) & " - Please wait...")
                     End If
                 Else 'load reference stimulus
-                    szErr = Output.LoadStimulationFile(sStimL(i), sSndL(i), 0, 0)
-                    frmMain.SetStatus("Stimulating item " & lRow + 1 & " (" & i + 1 & "/3) [R R]: " & sStimL(i) & "/" & sSndL(i) & " - Please wait...")
+                    szErr = Output.LoadStimulationFile(szLeftRef(i), szRightRef(i), 0, 0)
+                    frmMain.SetStatus("Stimulating item " & lRow + 1 & " (" & i + 1 & "/3) [R R]: " & szLeftRef(i) & "/" & szRightRef(i) & " - Please wait...")
                 End If
 
                 ' The timeout is three times the duration of the left stimulus file, even in the
                 ' target interval where another file is loaded.
-                lTO = 3 * Output.GetStimulusDuration(sStimL(i)) ' Determine the current stimulus duration here
+                lTO = 3 * Output.GetStimulusDuration(szLeftRef(i)) ' Determine the current stimulus duration here
 
                 If Len(szErr) Then GoTo SHOW_ERR
                 If gblnCancel = True Then
@@ -424,7 +424,7 @@ SHOW_ERR:
     Function OnStartExperiment(ByRef lRow As Integer) As String
         Dim HP1 As Long
         Dim szErr As String
-        Dim sStimL(2), sStimR(2), sSndL(2), sSndR(2) As String ' Three sounds, three stimulus files
+        Dim szLeftRef(2), szLeftTarget(2), szRightRef(2), szRightTarget(2) As String ' Reference and target files of the three intervals
         Dim lOrder As Integer, lResp As Integer
         Dim dAmp As Double
         Dim lTO As Integer
@@ -483,7 +483,7 @@ SHOW_ERR:
                 ' --------------------------------------------------------------------
                 ' If something goes wrong here you do not need to clean up any sockets or files
                 ' since this procedure was not yet called... Simply exit the procedure with the error:
-                szErr = CreateStimFiles(.ItemIndex, sStimL, sSndL, sStimR, sSndR)
+                szErr = CreateStimFiles(.ItemIndex, szLeftRef, szRightRef, szLeftTarget, szRightTarget)
                 If szErr <> "" Then
                     szErr = "Stimulation files could not be created!" & vbCrLf & vbCrLf & szErr
                     GoTo SHOW_ERR
@@ -507,19 +507,19 @@ SHOW_ERR:
                         ' As in OnStimulateSelected, only CHANNEL "0" or "1" loads a file for the
                         ' target interval.
                         If .Item(.ItemIndex, "CHANNEL") = "0" Then 'target stimulus left
-                            szErr = Output.LoadStimulationFile(sStimR(lResp), sSndL(lResp), 0, 0)
-                            frmMain.SetStatus("Stimulating item " & .ItemIndex + 1 & " (" & lResp + 1 & "/3) [T R]: " & sStimR(lResp) & "/" & sSndL(lResp) & " - Please wait...")
+                            szErr = Output.LoadStimulationFile(szLeftTarget(lResp), szRightRef(lResp), 0, 0)
+                            frmMain.SetStatus("Stimulating item " & .ItemIndex + 1 & " (" & lResp + 1 & "/3) [T R]: " & szLeftTarget(lResp) & "/" & szRightRef(lResp) & " - Please wait...")
                         ElseIf .Item(.ItemIndex, "CHANNEL") = "1" Then 'target stimulus right
-                            szErr = Output.LoadStimulationFile(sStimL(lResp), sSndR(lResp), 0, 0)
-                            frmMain.SetStatus("Stimulating item " & .ItemIndex + 1 & " (" & lResp + 1 & "/3) [R T]: " & sStimL(lResp) & "/" & sSndR(lResp) & " - Please wait...")
+                            szErr = Output.LoadStimulationFile(szLeftRef(lResp), szRightTarget(lResp), 0, 0)
+                            frmMain.SetStatus("Stimulating item " & .ItemIndex + 1 & " (" & lResp + 1 & "/3) [R T]: " & szLeftRef(lResp) & "/" & szRightTarget(lResp) & " - Please wait...")
                         End If
                     Else 'load reference stimulus
-                        szErr = Output.LoadStimulationFile(sStimL(lResp), sSndL(lResp), 0, 0)
-                        frmMain.SetStatus("Stimulating item " & .ItemIndex + 1 & " (" & lResp + 1 & "/3) [R R]: " & sStimL(lResp) & "/" & sSndL(lResp) & " - Please wait...")
+                        szErr = Output.LoadStimulationFile(szLeftRef(lResp), szRightRef(lResp), 0, 0)
+                        frmMain.SetStatus("Stimulating item " & .ItemIndex + 1 & " (" & lResp + 1 & "/3) [R R]: " & szLeftRef(lResp) & "/" & szRightRef(lResp) & " - Please wait...")
                     End If
 
                     ' The timeout is taken from the left stimulus file for all three intervals.
-                    lTO = 3 * Output.GetStimulusDuration(sStimL(lResp)) ' Determine the current stimulus duration here
+                    lTO = 3 * Output.GetStimulusDuration(szLeftRef(lResp)) ' Determine the current stimulus duration here
 
                     If Len(szErr) Then GoTo SHOW_ERR
 
@@ -686,7 +686,7 @@ SHOW_ERR:
     Sub OnCreateAllStimuli()
         Dim sz As String
 
-        Dim sStimL(2), sStimR(2), sSndL(2), sSndR(2) As String ' Three sounds, three stimulus files
+        Dim szLeftRef(2), szLeftTarget(2), szRightRef(2), szRightTarget(2) As String ' Reference and target files of the three intervals
         Dim i As Integer
 
         With FWintern.ItemList
@@ -695,7 +695,7 @@ SHOW_ERR:
             For i = 0 To .ItemCount - 1
                 ' Create stimuli and report error
                 .ItemIndex = i
-                sz = CreateStimFiles(i, sStimL, sSndL, sStimR, sSndR)
+                sz = CreateStimFiles(i, szLeftRef, szRightRef, szLeftTarget, szRightTarget)
                 If sz <> "" Then
                     sz = "Stimuli could not be created!" & vbCrLf & vbCrLf & sz
                     GoTo SHOW_ERR
@@ -703,7 +703,7 @@ SHOW_ERR:
                     System.Windows.Forms.Application.DoEvents() ' Exit for cancellation
                     If gblnCancel = True Then
                         sz = "Creating canceled"
-                        GoTo PROC_EXIT2
+                        GoTo PROC_CANCEL
                     Else
                         ' Progress after item i is (i+1)/ItemCount*100. For example, item 972 of
                         ' 1944 gives 50.
@@ -726,26 +726,26 @@ SHOW_ERR:
         MsgBox(sz, MsgBoxStyle.Critical, "Create All Stimuli")
         GoTo PROC_EXIT
         ' Cancelled
-PROC_EXIT2:
+PROC_CANCEL:
         frmMain.SetStatus("Creating of stimuli canceled!")
         GoTo PROC_EXIT
     End Sub
 
     Sub OnStimulateAll()
-        Dim i, RO As Integer              ' Index for loop control
-        Dim sz, s1, s2 As String
+        Dim i, lTO As Integer              ' Index for loop control
+        Dim sz, szLeft, szRight As String
 
-        s1 = ""
-        s2 = ""
+        szLeft = ""
+        szRight = ""
 
         With FWintern.ItemList
             ' Set process bar
             frmMain.SetProgressbar(0)
             For i = 0 To .ItemCount - 1
                 .ItemIndex = i
-                ' RO receives the timeout of each item. Any non-empty return stops the whole run
+                ' lTO receives the timeout of each item. Any non-empty return stops the whole run
                 ' at that item.
-                sz = OnStimulateSelected(i, RO, s1, s2)
+                sz = OnStimulateSelected(i, lTO, szLeft, szRight)
                 If Len(sz) > 0 Then GoTo SHOW_ERR
                 System.Windows.Forms.Application.DoEvents() ' Exit for cancellation
                 If gblnCancel = True Then
