@@ -175,10 +175,10 @@ Module Events
         frmExp.SetResponseButtons(lResp, 6, 6)
         ' Response keys: left, down and right arrow; up arrow as break key
         ReDim lResp(glExpAFC(lType) - 1)
-        lResp(0) = 37
-        lResp(1) = 40
-        lResp(2) = 39
-        frmExp.SetResponseKeys(lResp, 38, 38)
+        lResp(0) = Keys.Left
+        lResp(1) = Keys.Down
+        lResp(2) = Keys.Right
+        frmExp.SetResponseKeys(lResp, Keys.Up, Keys.Up)
 
         frmExp.SetRequestText(gszExpRequestText(INISettings.glExpType), Color.Black)
         frmExp.Show()
