@@ -103,21 +103,21 @@ Module Create
                                         If Len(CreateStimFiles) <> 0 Then Exit Function
                                         frmMain.SetStatus("File: " & szLeftTarget(i_col) & " (Item " & (lRow + 1).ToString() & ") created")
 
-                                        Dim szData As Double(,) = New Double(0, 0) {}
+                                        Dim dData As Double(,) = New Double(0, 0) {}
                                         ' This reads back the engine variable "toa", which the
                                         ' preceding call set, into a 1x1 matrix. The TOA column then
                                         ' holds the real shift.
-                                        CreateStimFiles = MatlabGetRealMatrix2("toa", szData)
-                                        .Item(lRow, "TOA") = Proc.TStr(szData(0, 0))
+                                        CreateStimFiles = MatlabGetRealMatrix2("toa", dData)
+                                        .Item(lRow, "TOA") = Proc.TStr(dData(0, 0))
                                         frmMain.SetStatus("Real TOA calculated. (Item " & (lRow + 1).ToString() & ", " & .Item(lRow, "HRTF SET") & ", CH0)")
                                     Else
                                         ' get TOA
                                         CreateStimFiles = Matlab("toa=HRTF_TOA_CreateStimFile(stimPar,[],'" & DataDirectory.Path(0) & "\" & .Item(lRow, "FILE " & i_col.ToString()) & "'," & .Item(lRow, "AZIMUTH") & "," & .Item(lRow, "ELEVATION") & ",0," & .Item(lRow, "CHANNEL") & ",'" & DataDirectory.Path(1) & "\" & .Item(lRow, "HRTF SET") & "','" & .Item(lRow, "dTOA") & "');")
                                         If Len(CreateStimFiles) <> 0 Then Exit Function
 
-                                        Dim szData As Double(,) = New Double(0, 0) {}
-                                        CreateStimFiles = MatlabGetRealMatrix2("toa", szData)
-                                        .Item(lRow, "TOA") = Proc.TStr(szData(0, 0))
+                                        Dim dData As Double(,) = New Double(0, 0) {}
+                                        CreateStimFiles = MatlabGetRealMatrix2("toa", dData)
+                                        .Item(lRow, "TOA") = Proc.TStr(dData(0, 0))
                                         frmMain.SetStatus("Real TOA calculated. (Item " & (lRow + 1).ToString() & ", " & .Item(lRow, "HRTF SET") & ", CH0)")
                                     End If
                                 ElseIf .Item(lRow, "CHANNEL") = "1" Then
@@ -126,18 +126,18 @@ Module Create
                                         If Len(CreateStimFiles) <> 0 Then Exit Function
                                         frmMain.SetStatus("File: " & szRightTarget(i_col) & " (Item " & (lRow + 1).ToString() & ") created")
 
-                                        Dim szData As Double(,) = New Double(0, 0) {}
-                                        CreateStimFiles = MatlabGetRealMatrix2("toa", szData)
-                                        .Item(lRow, "TOA") = Proc.TStr(szData(0, 0))
+                                        Dim dData As Double(,) = New Double(0, 0) {}
+                                        CreateStimFiles = MatlabGetRealMatrix2("toa", dData)
+                                        .Item(lRow, "TOA") = Proc.TStr(dData(0, 0))
                                         frmMain.SetStatus("Real TOA calculated. (Item " & (lRow + 1).ToString() & ", " & .Item(lRow, "HRTF SET") & ", CH1)")
                                     Else
                                         ' get TOA
                                         CreateStimFiles = Matlab("toa=HRTF_TOA_CreateStimFile(stimPar,[],'" & DataDirectory.Path(0) & "\" & .Item(lRow, "FILE " & i_col.ToString()) & "'," & .Item(lRow, "AZIMUTH") & "," & .Item(lRow, "ELEVATION") & ",1," & .Item(lRow, "CHANNEL") & ",'" & DataDirectory.Path(1) & "\" & .Item(lRow, "HRTF SET") & "','" & .Item(lRow, "dTOA") & "');")
                                         If Len(CreateStimFiles) <> 0 Then Exit Function
 
-                                        Dim szData As Double(,) = New Double(0, 0) {}
-                                        CreateStimFiles = MatlabGetRealMatrix2("toa", szData)
-                                        .Item(lRow, "TOA") = Proc.TStr(szData(0, 0))
+                                        Dim dData As Double(,) = New Double(0, 0) {}
+                                        CreateStimFiles = MatlabGetRealMatrix2("toa", dData)
+                                        .Item(lRow, "TOA") = Proc.TStr(dData(0, 0))
                                         frmMain.SetStatus("Real TOA calculated. (Item " & (lRow + 1).ToString() & ", " & .Item(lRow, "HRTF SET") & ", CH1)")
                                     End If
                                 Else
