@@ -3,7 +3,7 @@ Imports System.Math
 Friend Module Result
 
     ''' <summary>
-    ''' One entry per unique combination of sound, channel, direction, TOA and dTOA. lPc holds the
+    ''' One entry per unique combination of sound, channel, direction, TOA and dTOA. dCorrect holds the
     ''' number of correct answers, not a percentage. lNr holds how many answers were merged.
     ''' </summary>
     Private Structure Item
@@ -11,10 +11,10 @@ Friend Module Result
         Dim ldTOA As Integer
         Dim szSound As String
         Dim lCh As Integer
-        Dim lPc As Double
+        Dim dCorrect As Double
 
-        Dim lAzi As String
-        Dim lEle As String
+        Dim szAzi As String
+        Dim szEle As String
         Dim lNr As Integer
     End Structure
 
@@ -24,7 +24,6 @@ Friend Module Result
     ''' </summary>
     Sub Execute(ByRef lIndex As Integer)
 
-        Dim resultFrm As frmResult = New frmResult
         If ItemList.ItemCount <= 0 Then
             MsgBox("No Items available in current item list!", MsgBoxStyle.Exclamation, "Results")
             Exit Sub
@@ -46,8 +45,7 @@ Friend Module Result
         Dim ItemArr() As Item
         Dim lNr As Integer
         Dim lIndex As Integer
-        Dim lError As String
-        Dim szLine As String = ""
+        Dim szError As String
 
         ' Plotting needs a working MATLAB output connection.
         If Not gblnOutputStable Then
@@ -90,16 +88,16 @@ Friend Module Result
             Dim szTOA As String = "[" & ItemArr(lIndex).ldTOA.ToString
             ' lNr is at least 1 for every entry CheckRepetition creates. For example, 3 correct
             ' out of 4 gives 75.
-            Dim szPercent As String = "[" & TStr(Round(ItemArr(lIndex).lPc / ItemArr(lIndex).lNr * 100, 2))
+            Dim szPercent As String = "[" & TStr(Round(ItemArr(lIndex).dCorrect / ItemArr(lIndex).lNr * 100, 2))
 
             lIndex += 1
             If lIndex < ItemArr.Length Then
                 ' Collects consecutive items with the same azimuth and elevation into one figure.
                 ' This relies on SortArrayFigures having placed such items next to each other.
-                Do While ItemArr(lIndex).lAzi = ItemArr(lIndex - 1).lAzi And ItemArr(lIndex).lEle = ItemArr(lIndex - 1).lEle
+                Do While ItemArr(lIndex).szAzi = ItemArr(lIndex - 1).szAzi And ItemArr(lIndex).szEle = ItemArr(lIndex - 1).szEle
                     szChannels &= "','" & ItemArr(lIndex).lCh.ToString
                     szTOA &= "," & ItemArr(lIndex).ldTOA.ToString
-                    szPercent &= "," & TStr(Round(ItemArr(lIndex).lPc / ItemArr(lIndex).lNr * 100, 2))
+                    szPercent &= "," & TStr(Round(ItemArr(lIndex).dCorrect / ItemArr(lIndex).lNr * 100, 2))
                     lIndex += 1
                     If lIndex = ItemArr.Length Then Exit Do
                 Loop
@@ -111,13 +109,13 @@ Friend Module Result
 
             ' Makes one MATLAB call per azimuth/elevation group. The title takes the direction
             ' from the group's last item, at lIndex - 1.
-            lError = Matlab("HRTF_TOA_PlotResults(" & szTOA & "," & _
+            szError = Matlab("HRTF_TOA_PlotResults(" & szTOA & "," & _
                                           szPercent & "," & _
                                           szChannels & ",'HRTF-TOA Results -- " & Date.Now.ToString("dd.MM.yyyy, HH:mm") & "h ','dTOA','Pc','ch','" & _
-                                          szFileN & " (" & ItemArr(lIndex - 1).lAzi.ToString & "/" & ItemArr(lIndex - 1).lEle.ToString & ")')")
+                                          szFileN & " (" & ItemArr(lIndex - 1).szAzi & "/" & ItemArr(lIndex - 1).szEle & ")')")
 
             ' Stops at the first failed plot, so later groups are not plotted.
-            If lError <> "" Then MsgBox("Error when plotting results:" & vbNewLine & lError, MsgBoxStyle.Critical, "Plot Results") : Exit Do
+            If szError <> "" Then MsgBox("Error when plotting results:" & vbNewLine & szError, MsgBoxStyle.Critical, "Plot Results") : Exit Do
         Loop
     End Sub
 
@@ -126,7 +124,6 @@ Friend Module Result
         Dim resFrm As New frmResult
         Dim lNr As Integer
         Dim lIndex As Integer
-        Dim szLine As String = ""
         resFrm.Init()
         ReDim ItemArr(ItemList.ItemCount - 1)
         Call CheckRepetition(ItemArr, lNr)
@@ -148,19 +145,18 @@ Friend Module Result
             .AddCol("dTOA", clsItemList.ItemListFlags.ifString, , , )
             .AddCol("Items", clsItemList.ItemListFlags.ifString, , , )
             .AddCol("Correct [%]", clsItemList.ItemListFlags.ifString, , , )
-            szLine = "Percent correct of HRTF-TOA experiment."
             .ItemCount = UBound(ItemArr) + 1
             For lIndex = 0 To UBound(ItemArr)
                 .Item(lIndex, 0) = TStr(lIndex + 1)
                 .Item(lIndex, 1) = ItemArr(lIndex).szSound
                 .Item(lIndex, 2) = TStr(ItemArr(lIndex).lCh)
-                .Item(lIndex, 3) = ItemArr(lIndex).lAzi
-                .Item(lIndex, 4) = ItemArr(lIndex).lEle
+                .Item(lIndex, 3) = ItemArr(lIndex).szAzi
+                .Item(lIndex, 4) = ItemArr(lIndex).szEle
                 .Item(lIndex, 5) = ItemArr(lIndex).lTOA.ToString
                 .Item(lIndex, 6) = ItemArr(lIndex).ldTOA.ToString
                 .Item(lIndex, 7) = ItemArr(lIndex).lNr.ToString
                 ' The percentage is rounded to two decimals, the same rounding the plot uses.
-                .Item(lIndex, 8) = TStr(Round(ItemArr(lIndex).lPc / ItemArr(lIndex).lNr * 100, 2))
+                .Item(lIndex, 8) = TStr(Round(ItemArr(lIndex).dCorrect / ItemArr(lIndex).lNr * 100, 2))
             Next
             resFrm.Show()
             resFrm.Width = 900
@@ -195,8 +191,8 @@ Friend Module Result
                     NextItem = New Item ' an empty TOA or dTOA gives 0
                     NextItem.szSound = .Item(ItemIndexes(i), "SOUND")
                     NextItem.lCh = Val(.Item(ItemIndexes(i), "CHANNEL"))
-                    NextItem.lAzi = .Item(ItemIndexes(i), "AZIMUTH")
-                    NextItem.lEle = .Item(ItemIndexes(i), "ELEVATION")
+                    NextItem.szAzi = .Item(ItemIndexes(i), "AZIMUTH")
+                    NextItem.szEle = .Item(ItemIndexes(i), "ELEVATION")
                     If Len(.Item(ItemIndexes(i), "TOA")) > 0 Then
                         NextItem.lTOA = .Item(ItemIndexes(i), "TOA")
                     End If
@@ -204,9 +200,9 @@ Friend Module Result
                         NextItem.ldTOA = Val(.Item(ItemIndexes(i), "DTOA"))
                     End If
                     ' In VB a True comparison converts to -1, so multiplying by -1 gives 1 for a
-                    ' correct response (RESPONSE equals ORDER) and 0 otherwise. lPc therefore
+                    ' correct response (RESPONSE equals ORDER) and 0 otherwise. dCorrect therefore
                     ' counts correct answers.
-                    NextItem.lPc = -1 * CDbl(Val(.Item(ItemIndexes(i), "RESPONSE")) = Val(.Item(ItemIndexes(i), "ORDER")))
+                    NextItem.dCorrect = -1 * CDbl(Val(.Item(ItemIndexes(i), "RESPONSE")) = Val(.Item(ItemIndexes(i), "ORDER")))
                     'Check if entry already exists:
                     lCompIndex = 0
                     If lNr > 0 Then
@@ -215,7 +211,7 @@ Friend Module Result
                                 ' These six fields form the grouping key. Azimuth and elevation
                                 ' are compared as strings, so "30" and "30.0" make separate
                                 ' entries.
-                                If .szSound = NextItem.szSound And .lCh = NextItem.lCh And .lAzi = NextItem.lAzi And .lEle = NextItem.lEle _
+                                If .szSound = NextItem.szSound And .lCh = NextItem.lCh And .szAzi = NextItem.szAzi And .szEle = NextItem.szEle _
                                     And .lTOA = NextItem.lTOA And .ldTOA = NextItem.ldTOA Then lCompIndex = 1
                             End With
                             If lCompIndex <> 0 Then Exit For
@@ -225,19 +221,19 @@ Friend Module Result
                         With ItemArr(lNr)
                             .szSound = NextItem.szSound
                             .lCh = NextItem.lCh
-                            .lAzi = NextItem.lAzi
-                            .lEle = NextItem.lEle
+                            .szAzi = NextItem.szAzi
+                            .szEle = NextItem.szEle
                             .lTOA = NextItem.lTOA
                             .ldTOA = NextItem.ldTOA
                             .lNr = 1
-                            .lPc = NextItem.lPc
+                            .dCorrect = NextItem.dCorrect
                             lNr += 1
                         End With
                     Else
                         ' lIndex still points at the matching entry because the search loop is
                         ' left with Exit For as soon as a match is found.
                         With ItemArr(lIndex)
-                            .lPc += NextItem.lPc
+                            .dCorrect += NextItem.dCorrect
                             .lNr += 1
                         End With
                     End If
@@ -251,21 +247,21 @@ Friend Module Result
     ''' Exchange sort for the table, ordered by channel, then numeric azimuth, then TOA. Elevation
     ''' and dTOA do not affect the order.
     ''' </summary>
-    Private Function SortArray(ByRef ItemArr() As Item)
+    Private Sub SortArray(ByRef ItemArr() As Item)
         Dim lIndex As Integer
         Dim lIndex1 As Integer
         Dim TempItem(0) As Item
         For lIndex = 0 To UBound(ItemArr) - 1
             For lIndex1 = lIndex + 1 To UBound(ItemArr)
                 If ItemArr(lIndex).lCh = ItemArr(lIndex1).lCh Then
-                    If Val(ItemArr(lIndex).lAzi) = Val(ItemArr(lIndex1).lAzi) Then
+                    If Val(ItemArr(lIndex).szAzi) = Val(ItemArr(lIndex1).szAzi) Then
                         If ItemArr(lIndex).lTOA > ItemArr(lIndex1).lTOA Then
                             TempItem(0) = ItemArr(lIndex)
                             ItemArr(lIndex) = ItemArr(lIndex1)
                             ItemArr(lIndex1) = TempItem(0)
                         End If
                     Else
-                        If Val(ItemArr(lIndex).lAzi) > Val(ItemArr(lIndex1).lAzi) Then
+                        If Val(ItemArr(lIndex).szAzi) > Val(ItemArr(lIndex1).szAzi) Then
                             TempItem(0) = ItemArr(lIndex)
                             ItemArr(lIndex) = ItemArr(lIndex1)
                             ItemArr(lIndex1) = TempItem(0)
@@ -280,34 +276,34 @@ Friend Module Result
                 End If
             Next
         Next
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Orders items for plotting by azimuth as a string, then numeric elevation, then channel. This
     ''' keeps each direction's channels together and in channel order.
     ''' </summary>
-    Private Function SortArrayFigures(ByRef ItemArr() As Item)
+    Private Sub SortArrayFigures(ByRef ItemArr() As Item)
         Dim lIndex As Integer
         Dim lIndex1 As Integer
         Dim TempItem(0) As Item
         For lIndex = 0 To UBound(ItemArr) - 1
             For lIndex1 = lIndex + 1 To UBound(ItemArr)
-                If ItemArr(lIndex).lAzi = ItemArr(lIndex1).lAzi Then
-                    If Val(ItemArr(lIndex).lEle) = Val(ItemArr(lIndex1).lEle) Then
+                If ItemArr(lIndex).szAzi = ItemArr(lIndex1).szAzi Then
+                    If Val(ItemArr(lIndex).szEle) = Val(ItemArr(lIndex1).szEle) Then
                         If ItemArr(lIndex).lCh > ItemArr(lIndex1).lCh Then
                             TempItem(0) = ItemArr(lIndex)
                             ItemArr(lIndex) = ItemArr(lIndex1)
                             ItemArr(lIndex1) = TempItem(0)
                         End If
                     Else
-                        If Val(ItemArr(lIndex).lEle) > Val(ItemArr(lIndex1).lEle) Then
+                        If Val(ItemArr(lIndex).szEle) > Val(ItemArr(lIndex1).szEle) Then
                             TempItem(0) = ItemArr(lIndex)
                             ItemArr(lIndex) = ItemArr(lIndex1)
                             ItemArr(lIndex1) = TempItem(0)
                         End If
                     End If
                 Else
-                    If ItemArr(lIndex).lAzi > ItemArr(lIndex1).lAzi Then
+                    If ItemArr(lIndex).szAzi > ItemArr(lIndex1).szAzi Then
                         TempItem(0) = ItemArr(lIndex)
                         ItemArr(lIndex) = ItemArr(lIndex1)
                         ItemArr(lIndex1) = TempItem(0)
@@ -315,6 +311,6 @@ Friend Module Result
                 End If
             Next
         Next
-    End Function
+    End Sub
 
 End Module
